@@ -1,4 +1,4 @@
-' Checks a key file as a calling program does: Program.exe Client|Master|Server [key file or folder]
+' Checks a key file as a calling program does: KeyFileControllerExample.exe Client|Master|Server [key file or folder]
 Module Program
     Sub Main(ByVal args() As String)
         Dim application As BoardApplicationEnum = [Enum].Parse(GetType(BoardApplicationEnum), args(0), True)

@@ -2,7 +2,6 @@
 ' KeyController makes, Win32_LogicalDisk's VolumeSerialNumber: the volume is the one mounted at the file
 ' system root (/), and its serial number is that mount's device number (major:minor in
 ' /proc/self/mountinfo), as eight hexadecimal digits.
-Imports System.IO
 
 Public Class ManagementObject
     Private ReadOnly ObjectPath As String
